@@ -100,7 +100,7 @@ Public Class SmartInstallerDB
                 Return _HasInvalidPart
             End Get
             Set(ByVal value As Boolean)
-                _HasInvalidPart = False
+                _HasInvalidPart = value
             End Set
         End Property
         Public Property HasAllPartsGenerated() As Boolean
@@ -108,7 +108,7 @@ Public Class SmartInstallerDB
                 Return _HasAllPartsGenerated
             End Get
             Set(ByVal value As Boolean)
-                _HasAllPartsGenerated = False
+                _HasAllPartsGenerated = value
             End Set
         End Property
         Public Property Installed() As Boolean
@@ -340,10 +340,10 @@ Public Class SmartInstallerDB
                         DocVersion = CInt(dr("DocVersion"))
                     Catch exc As Exception
                     End Try
-                    ' A zero or unreadable DocVersion falls back to the Version text converted by
+                    ' A zero or unreadable DocVersion falls back to the DocVersion text converted by
                     ' SmapVersion.ToInteger.
                     If DocVersion = 0 Then
-                        Dim MyVersion As New SmapVersion(CStr(dr("Version")))
+                        Dim MyVersion As New SmapVersion(CStr(dr("DocVersion")))
                         DocVersion = MyVersion.ToInteger
                     End If
                     Doc.VersionInstalled = DocVersion
@@ -377,7 +377,7 @@ Public Class SmartInstallerDB
                         Catch exc As Exception
                         End Try
                         If DocVersion2 = 0 Then
-                            Dim MyVersion As New SmapVersion(CStr(dr("Version")))
+                            Dim MyVersion As New SmapVersion(CStr(dr("DocVersion")))
                             DocVersion2 = MyVersion.ToInteger
                         End If
                         Try
@@ -928,11 +928,11 @@ Public Class SmartInstallerDB
                 strConn = "Persist Security Info=False;User ID=" & _DBUser & ";Password=" & _DBPwd & ";Initial Catalog=" & _DBName & ";Data Source=" & SMAP6.Base.DB.Administrative.GetNormalizedLocalInstanceString(_DBServer) & ";Packet Size=4096;Pooling=false;"
             End If
             _ConnInstalled = New SQLClient.SQLConnection(strConn)
-
+        Else
+            ' In Access mode the installed connection is made from the Access file _OldDBPath.
+            _ConnInstalled = New OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & _OldDBPath)
         End If
 
-        ' In Access mode ConnectDB does not create the installed connection; it opens the shared
-        ' _ConnInstalled as it stands.
         _ConnInstalled.Open()
         Return True
     End Function
@@ -1513,7 +1513,7 @@ Public Class SmartInstallerDB
                 End Try
 
                 If doc.VersionInstalled = 0 Then
-                    Dim MyVersion As New SmapVersion(CStr(dr("Version")))
+                    Dim MyVersion As New SmapVersion(CStr(dr("DocVersion")))
                     doc.VersionInstalled = MyVersion.ToInteger
                 End If
                 Try

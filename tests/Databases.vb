@@ -22,6 +22,17 @@ Public Module Databases
         Return Create(Path.Combine(StandIn.Folder, folder, "parts.mdf"), "DDB", statements)
     End Function
 
+    ''' <summary>Attaches DDB files to the stand-in under their normalized names, as the host does.</summary>
+    Public Function Attach(ByVal ParamArray files As String()) As List(Of String)
+        For Each file As String In files
+            Using c As New SqlClient.SqlConnection("Data Source=" & SMAP6.Base.DB.Executive.Access.GetLocalDbConnVersion() & ";AttachDbFilename=" & file &
+                                                   ";Initial Catalog=" & SMAP6.Base.DB.Executive.LocalDbSupport.GetNormalizedNameFromPath(file) & ";Integrated Security=True")
+                c.Open()
+            End Using
+        Next
+        Return New List(Of String)(files)
+    End Function
+
     ''' <summary>An installed database, found by the stand-in in its data folder under that name.</summary>
     Public Function CreateInstalled(ByVal name As String, ByVal ParamArray statements As String()) As String
         Create(Path.Combine(StandIn.Folder, name & ".mdf"), "Installed", statements)
