@@ -113,11 +113,11 @@ Namespace SMAP6.Utilities
             Return Installed(sql, New Dictionary(Of String, Object) From {{name, value}})
         End Function
 
-        ''' <summary>Runs sql on the current installed database with the parameters it names.</summary>
+        ''' <summary>Runs sql on the current installed database with the given parameters.</summary>
         Private Shared Function Installed(ByVal sql As String, ByVal values As Dictionary(Of String, Object)) As Object
             Using cmd As New SqlCommand(sql, MSSQL.Connection)
                 For Each value As KeyValuePair(Of String, Object) In values
-                    If sql.Contains(value.Key) Then cmd.Parameters.AddWithValue(value.Key, value.Value)
+                    cmd.Parameters.AddWithValue(value.Key, value.Value)
                 Next
                 Return cmd.ExecuteScalar()
             End Using
