@@ -1219,6 +1219,7 @@ Public Class SmartInstallerDB
         Dim da As SQLClient.SQLDataAdapter
         Dim Sel As String
 
+        InvalidCats = New Hashtable
         For j As Integer = 0 To _ConnDelivery.Count - 1
             Sel = ""
             cmd = New SQLClient.SQLCommand
@@ -1226,7 +1227,6 @@ Public Class SmartInstallerDB
 
 
             'Set invalid flag
-            InvalidCats = New Hashtable
             For Each row As DataRow In ds.Tables("Invalid").Rows
 
                 strCategory = row(0)

@@ -105,6 +105,7 @@ Public Class SmartInstallerDBTests
             "INSERT INTO ChangeList VALUES (1,'New',1)",
             "INSERT INTO DBconfig VALUES (3)")
         Dim oDB As SmartInstallerDB = MainDB("query", second)
+        Assert.False(oDB.Categories.Contains("AllInvalid"))
         Dim found As Dictionary(Of SmartInstallerDB.Document, String) = oDB.QueryDocs("Bolt%", False, False)
         Assert.Equal({"D1", "D11", "S1", "S2"}, found.Values.OrderBy(Function(g) g))
         Dim s2 As SmartInstallerDB.Document = found.Keys.Single(Function(d) d.GUID = "S2")
