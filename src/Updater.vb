@@ -299,17 +299,19 @@ Res4Exit:
                     docFileName = ""
                     shortFileName = Base.FileServer.GetFileName(flciItem.Name)
                     ' A name that already contains a folder is used as it stands; a bare file name
-                    ' is resolved in this DDB's folder. Name is overwritten with the result, so
-                    ' later DDBs see a full path.
+                    ' is resolved in this DDB's folder. Name keeps the bare name, so each later DDB
+                    ' resolves it in its own folder; the list gets an entry under the full path.
                     If shortFileName <> flciItem.Name Then
                         docFileName = flciItem.Name
                     Else
                         docFileName = Base.FileServer.BuildPath(lstDocFileName, flciItem.Name)
                     End If
-                    flciItem.Name = docFileName
                     ' Files that do not exist are skipped without notice.
                     If Base.FileServer.FileExists(docFileName) Then
-                        FileList.Add(flciItem)
+                        Dim fileItem As New SMAP6.Utilities.SMARTINSTALLER.Multipar
+                        fileItem.Name = docFileName
+                        fileItem.GUIDs = flciItem.GUIDs
+                        FileList.Add(fileItem)
                     End If
                 Next
                 Document.DBCache.UseDB = False

@@ -38,10 +38,10 @@ Public Class UpdaterTests
     End Sub
 
     ''' <summary>Attaches the DDBs and runs the installation behind the licence check, as Update does.</summary>
-    Private Shared Function Install(ByVal ddb As String, ByVal type As CatToInstal, Optional ByVal logFile As String = Nothing) As Boolean
-        Dim updater As New Updater(New List(Of String) From {ddb}, "xse219_" & Settings.DBName, logFile)
+    Private Shared Function Install(ByVal type As CatToInstal, ByVal logFile As String, ByVal ParamArray ddbs As String()) As Boolean
+        Dim updater As New Updater(ddbs.ToList(), "xse219_" & Settings.DBName, logFile)
         Assert.True(CBool(CallPrivate(updater, "CheckDDBContent")))
-        Dim oDB As New SmartInstallerDB(New List(Of String) From {ddb}, Server, "xse219_" & Settings.DBName, "", "")
+        Dim oDB As New SmartInstallerDB(ddbs.ToList(), Server, "xse219_" & Settings.DBName, "", "")
         SetAsUpdateDoes(oDB, type)
         Install = CBool(CallPrivate(updater, "Instalation", oDB))
         oDB.Dispose()
@@ -72,13 +72,19 @@ Public Class UpdaterTests
         Dim ddb As String = DeliveredDDB("add")
         Dim alpha As String = Path.Combine(Path.GetDirectoryName(ddb), "alpha.par")
         File.WriteAllText(alpha, "part")
+        ' A second DDB in a folder of its own: its part file is found there.
+        Dim second As String = CreateDDB("add-second", "INSERT INTO Categories VALUES (1,'C-B','Beta','1')", "INSERT INTO Documents VALUES (1,1,'B1',1,4,1)",
+            "INSERT INTO PartNames VALUES (1,'Beta one')", "INSERT INTO Filenames VALUES (4,'beta.par')", "INSERT INTO DBconfig VALUES (2)")
+        Dim beta As String = Path.Combine(Path.GetDirectoryName(second), "beta.par")
+        File.WriteAllText(beta, "part")
         Installed("add")
         Dim log As String = Path.Combine(StandIn.Folder, "add.log")
 
-        Assert.True(Install(ddb, CatToInstal.UpdateAdd, log))
+        Assert.True(Install(CatToInstal.UpdateAdd, log, ddb, second))
         Assert.Equal({"A1|3|" & alpha & "|" & alpha & "|0"}, InstalledRows("SELECT aGUID || '|' || version || '|' || SourceFilePath || '|' || FilePath || '|' || Status FROM Documents WHERE id_cat IN (SELECT id_cat FROM Categories WHERE aGUID = 'C-A')"))
+        Assert.Equal({"B1|" & beta}, InstalledRows("SELECT aGUID || '|' || FilePath FROM Documents WHERE aGUID = 'B1'"))
         Assert.Equal({"A1"}, InstalledRows("SELECT aGUID FROM Documents, lngDoc WHERE Documents.id_doc = lngDoc.id_doc AND aGUID LIKE 'A%'"))
-        Assert.Equal({"Alpha"}, InstalledRows("SELECT branch FROM Categories"))
+        Assert.Equal({"Alpha", "Beta"}, InstalledRows("SELECT branch FROM Categories ORDER BY branch"))
         Assert.Contains("A1", File.ReadAllText(log))
         Assert.DoesNotContain("A2", File.ReadAllText(log))
     End Sub
@@ -90,7 +96,7 @@ Public Class UpdaterTests
         File.WriteAllText(upd, "part")
         Installed("update", "INSERT INTO Categories VALUES (5,'C-U','Upd','1')", "INSERT INTO Documents VALUES (1,5,'U1','1','Upd one',3,'/old/upd.par','/old/upd.par',0)", "INSERT INTO lngDoc VALUES (1,1)")
 
-        Assert.True(Install(ddb, CatToInstal.Update))
+        Assert.True(Install(CatToInstal.Update, Nothing, ddb))
         Assert.Equal({"U1|2|" & upd}, InstalledRows("SELECT aGUID || '|' || version || '|' || FilePath FROM Documents"))
         Assert.Equal({"1"}, InstalledRows("SELECT COUNT(*) FROM lngDoc"))
     End Sub
@@ -105,7 +111,7 @@ Public Class UpdaterTests
         ' The installed database holds R2 in another version than the state read: that one stays.
         Query(Path.Combine(StandIn.Folder, "remove.mdf"), "UPDATE Documents SET version = '4' WHERE aGUID = 'R2'")
 
-        Assert.True(Install(ddb, CatToInstal.Remove))
+        Assert.True(Install(CatToInstal.Remove, Nothing, ddb))
         DB.Executive.MSSQL.Init()
         DB.DBCat.RemoveEmptyCats()
         Assert.Equal({"R2"}, InstalledRows("SELECT aGUID FROM Documents"))
