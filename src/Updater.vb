@@ -128,10 +128,10 @@ Public Class Updater
             End If
             FillDocs(CategoryItem, False, False, True)
         Next
-        Instalation(oDB)
+        result = Instalation(oDB)
         ' Runs after installation so that categories emptied by removals are dropped.
         DBCat.RemoveEmptyCats()
-        Return True
+        Return result
 Res4Exit:
         Return result
     End Function
@@ -281,6 +281,7 @@ Res4Exit:
         Dim docFileName As String
         Dim shortFileName As String
         Dim lstDocFileName As String
+        Dim allDeleted As Boolean = True
         ' Every DDB repeats both registration and removal over the same collections.
         For ItemNumber = 0 To srcDDBList.Count - 1 '0
             If oDB.AddDocuments.Count > 0 Then
@@ -343,19 +344,21 @@ Res4Exit:
                 Dim RemDoc As New Document.DBDocument
                 Dim remDocID As Integer = -1
                 ' The lookup uses the installed version, so only that version is deleted. An id of
-                ' 0 or less means it is not in the DB. Delete errors are ignored.
+                ' 0 or less means it is not in the DB. A delete error makes the result False; the
+                ' other removals still run.
                 remDocID = DB.DBDoc.Get_DocID_By_GUIDVer(DocumentItem.GUID, DocumentItem.VersionInstalled)
                 If remDocID > 0 Then
                     DB.DBDoc.GetDoc(remDocID, RemDoc, Base.Core.DocAll)
                     Try
                         RemDoc.DB_Delete()
                     Catch ex As Exception
+                        allDeleted = False
                     End Try
                 End If
             Next
         Next
 
-        Return True
+        Return allDeleted
 
     End Function
 
