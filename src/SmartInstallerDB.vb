@@ -315,7 +315,8 @@ Public Class SmartInstallerDB
 
             If ds.Tables.Count > 0 Then
                 If ShowProgress Then
-                    frm.Dispose()
+                    ' frm is Nothing when no delivery query gave a table.
+                    If frm IsNot Nothing Then frm.Dispose()
                     frm = New Utilities.frmProgress(ProgressTitle2, False, "")
                     frm.NumericProgress(ProgressTitle2, ds.Tables(0).Rows.Count, False)
                     frm.TopMost = True
@@ -845,7 +846,7 @@ Public Class SmartInstallerDB
                         Try
                             _AllDocsCount += CInt(cmd.ExecuteScalar)
                         Catch ex As Exception
-                            _AllDocsCount = 0
+                            ' A database whose count fails adds nothing; the others' counts stay.
                         End Try
                     End Using
                 Next
