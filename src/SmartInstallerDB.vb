@@ -549,14 +549,11 @@ Public Class SmartInstallerDB
         ''' is True when any change has id 100.
         ''' </summary>
         Public Function FillChanges() As Boolean
-            Dim Ini As Date = Now
-            Dim Diff As TimeSpan = Now - Ini
             Dim HasInvalid As Boolean = False
             Dim col As New Collection
             Dim ds As New DataSet
             Dim cmd As New SQLClient.SQLCommand
             Dim da As New SQLClient.SQLDataAdapter
-            Diff = Now - Ini
             For i As Integer = 0 To _ConnDeliveryDoc.Count - 1
                 cmd.Connection = _ConnDeliveryDoc(i)
                 cmd.CommandText = String.Format(SelectChanges, _GUID)
@@ -567,7 +564,6 @@ Public Class SmartInstallerDB
                 End Try
             Next
 
-            Diff = Now - Ini
             If ds.Tables.Count > 0 Then
                 For i As Integer = 0 To ds.Tables(0).Rows.Count - 1
                     Dim dr As DataRow = ds.Tables(0).Rows(i)
@@ -589,14 +585,13 @@ Public Class SmartInstallerDB
                     Try
                         ' Collection.Add without a key accepts duplicates, so matching changes
                         ' from several databases are all kept.
-                        col.Add(Chg, , , )
+                        col.Add(Chg)
                     Catch exc As Exception
 
                     End Try
 
                 Next
             End If
-            Diff = Now - Ini
             _Changes = col
             Return HasInvalid
 
@@ -974,15 +969,13 @@ Public Class SmartInstallerDB
     ''' </summary>
     Private Sub GetFilenames()
 
-        Dim ds As DataSet
         Dim cmd As SQLClient.SQLCommand
         Dim da As SQLClient.SQLDataAdapter
         For i As Integer = 0 To _ConnDelivery.Count - 1
-            ds = New DataSet
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
             cmd.Connection = _ConnDelivery(i)
-            cmd.CommandText = String.Format("SELECT * FROM Filenames")
+            cmd.CommandText = "SELECT * FROM Filenames"
             da.SelectCommand = cmd
             Try
                 If FileNames Is Nothing Then FileNames = New DataTable
@@ -996,15 +989,13 @@ Public Class SmartInstallerDB
 
     Private Sub GetChanges()
 
-        Dim ds As DataSet
         Dim cmd As SQLClient.SQLCommand
         Dim da As SQLClient.SQLDataAdapter
         For i As Integer = 0 To _ConnDelivery.Count - 1
-            ds = New DataSet
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
             cmd.Connection = _ConnDelivery(i)
-            cmd.CommandText = String.Format(SelectChangesNew)
+            cmd.CommandText = SelectChangesNew
             da.SelectCommand = cmd
             Try
                 If DocChanges Is Nothing Then DocChanges = New DataTable
@@ -1025,7 +1016,6 @@ Public Class SmartInstallerDB
 
         Dim Sel As String
         For i As Integer = 0 To _ConnDelivery.Count - 1
-            Sel = ""
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
             Sel = "SELECT DISTINCT Categories.aGUID as CatGuid, Categories.branch as CatBranch "
@@ -1049,7 +1039,6 @@ Public Class SmartInstallerDB
         Dim da As SQLClient.SQLDataAdapter
 
         For i As Integer = 0 To _ConnDelivery.Count - 1
-            Sel = ""
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
             Sel = "SELECT DISTINCT Categories.aGUID "
@@ -1098,7 +1087,6 @@ Public Class SmartInstallerDB
         Dim cmd As SQLClient.SQLCommand
         Dim da As SQLClient.SQLDataAdapter
         For i As Integer = 0 To _ConnDelivery.Count - 1
-            Sel = ""
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
             ' The delivered version of a document is its highest Changes.Version, not
@@ -1114,7 +1102,6 @@ Public Class SmartInstallerDB
                 da.Fill(ds, "DeliveryDocs")
 
             Catch ex As Exception
-                ex.ToString()
             End Try
 
         Next
@@ -1142,7 +1129,6 @@ Public Class SmartInstallerDB
             ' OldDBDocs.
             ds.Tables(ds.Tables.Count - 1).TableName = "OldDBDocs"
         Catch ex As Exception
-            ex.ToString()
         End Try
     End Sub
 
@@ -1222,7 +1208,6 @@ Public Class SmartInstallerDB
 
         InvalidCats = New Hashtable
         For j As Integer = 0 To _ConnDelivery.Count - 1
-            Sel = ""
             cmd = New SQLClient.SQLCommand
             da = New SQLClient.SQLDataAdapter
 
@@ -1232,7 +1217,7 @@ Public Class SmartInstallerDB
 
                 strCategory = row(0)
                 Dim ResultRow As DataRow
-                ResultRow = tblResult.Rows.Find(CStr(strCategory))
+                ResultRow = tblResult.Rows.Find(strCategory)
                 bIsDelivered = ResultRow("Delivered")
                 bIsInstalled = ResultRow("Installed")
                 ResultRow("HasInvalidPart") = True
@@ -1251,7 +1236,7 @@ Public Class SmartInstallerDB
                     Sel &= "WHERE Categories.id_cat = Documents.id_cat AND Categories.aGUID = '{0}' "
 
 
-                    Sel = String.Format(Sel, CStr(strCategory))
+                    Sel = String.Format(Sel, strCategory)
 
 
                     cmd.Connection = _ConnDelivery(j)
@@ -1269,7 +1254,7 @@ Public Class SmartInstallerDB
                     Sel &= "WHERE Categories.id_cat = Documents.id_cat AND Documents.id_doc = Changes.id_doc "
                     Sel &= "AND Categories.aGUID = '{0}' AND Changes.id_change=100 "
 
-                    Sel = String.Format(Sel, CStr(strCategory))
+                    Sel = String.Format(Sel, strCategory)
 
                     cmd.Connection = _ConnDelivery(j)
                     cmd.CommandText = Sel
@@ -1285,7 +1270,7 @@ Public Class SmartInstallerDB
                     ' documents with 7 invalid keeps it. A category with 0 documents is never
                     ' dropped.
                     If DocCount > 0 AndAlso DocCount = InvDocCount Then 'If ALL documents are invalid!
-                        InvalidCats.Add(CStr(strCategory), CStr(strCategory))
+                        InvalidCats.Add(strCategory, strCategory)
                     End If
                 End If
 
@@ -1342,7 +1327,7 @@ Public Class SmartInstallerDB
 
                 Sel = "SELECT DISTINCT Documents.aGUID "
                 Sel &= "FROM Categories, Documents "
-                Sel &= "WHERE Categories.id_cat = Documents.id_cat AND Documents.status = " & CStr(1)
+                Sel &= "WHERE Categories.id_cat = Documents.id_cat AND Documents.status = 1"
 
                 Sel &= " AND Categories.aGUID = '{0}' "
                 Sel = String.Format(Sel, strCategory)
@@ -1360,7 +1345,7 @@ Public Class SmartInstallerDB
                 ' For example, 12 documents with 12 generated qualifies, while 12 with 11 does
                 ' not. Failed queries leave the sentinels -1 and -2, so the counts never match.
                 If CatDocCount > 0 AndAlso CatDocCount = GeneratedDocCount Then 'If ALL documents are generated!
-                    GeneratedCats.Add(CStr(strCategory), CStr(strCategory))
+                    GeneratedCats.Add(strCategory, strCategory)
                 End If
             End If
 
