@@ -74,8 +74,7 @@ Public Class Updater
         Dim CategoryItem As SmartInstallerDB.Category
         For Each DictionaryEntryItem In oDB.Categories
             CategoryItem = CType(DictionaryEntryItem.Value, SmartInstallerDB.Category)
-            If CategoryItem Is Nothing Then
-            Else
+            If CategoryItem IsNot Nothing Then
                 ' Every category is marked SetByUser and its type is preset to Update before the
                 ' mode is applied. A mode not handled below keeps Update.
                 CategoryItem.SetByUser = True
@@ -283,11 +282,10 @@ Res4Exit:
         Dim lstDocFileName As String
         Dim allDeleted As Boolean = True
         ' Every DDB repeats both registration and removal over the same collections.
-        For ItemNumber = 0 To srcDDBList.Count - 1 '0
+        For ItemNumber = 0 To srcDDBList.Count - 1
             If oDB.AddDocuments.Count > 0 Then
                 ' Update files
                 FileList = New Collection
-                lstDocFileName = ""
                 lstDocFileName = Base.FileServer.GetParentFolderName(srcDDBList(ItemNumber))
                 ' A missing DDB folder ends the whole run with False, before the removals for this
                 ' DDB and all later ones.
@@ -297,7 +295,6 @@ Res4Exit:
 
                 End If
                 For Each flciItem In oDB.AddDocuments
-                    docFileName = ""
                     shortFileName = Base.FileServer.GetFileName(flciItem.Name)
                     ' A name that already contains a folder is used as it stands; a bare file name
                     ' is resolved in this DDB's folder. Name keeps the bare name, so each later DDB
@@ -326,8 +323,7 @@ Res4Exit:
                     ' A registration failure only shows a warning; the removals below still run.
                     If Not frmProgress.SmartInstallerResultOK Then
                         ' there is new added files, but here is some problem !!!
-                        Dim messageText As String = ""
-                        messageText = CADTeam.Common.Singleton(Of CADTeam.Common.LRS).Instance("siOneofFilesNotinSTDfolder", "#<siOneofFilesNotinSTDfolder>")
+                        Dim messageText As String = CADTeam.Common.Singleton(Of CADTeam.Common.LRS).Instance("siOneofFilesNotinSTDfolder", "#<siOneofFilesNotinSTDfolder>")
 
                         MessageBox.Show(messageText, Base.LogMan.strApp, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
 
@@ -422,10 +418,10 @@ Res4Exit:
                             End If
                         End If
                     Finally
-                        If (DestCmd IsNot Nothing) Then DirectCast(DestCmd, IDisposable).Dispose()
+                        If (DestCmd IsNot Nothing) Then DestCmd.Dispose()
                     End Try
                 Finally
-                    If (DestConn IsNot Nothing) Then DirectCast(DestConn, IDisposable).Dispose()
+                    If (DestConn IsNot Nothing) Then DestConn.Dispose()
                 End Try
                 ' Open connection for source DB
                 If DDBOK Then
@@ -442,7 +438,7 @@ Res4Exit:
                     Try
                         DB.Executive.LocalDbSupport.TryConnWithSqlLocalDB(ObjARConn, False)
                     Finally
-                        If (ObjARConn IsNot Nothing) Then DirectCast(ObjARConn, IDisposable).Dispose()
+                        If (ObjARConn IsNot Nothing) Then ObjARConn.Dispose()
                     End Try
                 End If
             Next
