@@ -236,15 +236,15 @@ Public Class SmartInstallerDB
 
                     ' id_file 0 or below has no file name, and Multiparname stays empty.
                     If IdFile > 0 AndAlso FileNames IsNot Nothing Then
-                        Dim DrwHl As String = "id_file= '" & CStr(IdFile) & "'"
-                        Dim Rwhl As DataRow() = FileNames.Select(DrwHl)
-                        If Rwhl.Length > 0 Then
+                        Dim FileFilter As String = "id_file= '" & CStr(IdFile) & "'"
+                        Dim FileRows As DataRow() = FileNames.Select(FileFilter)
+                        If FileRows.Length > 0 Then
 
                             ' Column index 1 of the Filenames row is taken as the name, so the
                             ' column order of that table matters. When several rows match, the
                             ' first one is used.
-                            Dim Rw As DataRow = Rwhl.GetValue(0)
-                            Doc.Multiparname = CStr(Rw(1))
+                            Dim FileRow As DataRow = FileRows(0)
+                            Doc.Multiparname = CStr(FileRow(1))
                         End If
 
                     End If

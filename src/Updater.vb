@@ -161,13 +161,13 @@ Res4Exit:
         Dim needReload As Boolean = False ' if we update DB and DDB contains some documents not deiliwered in DDB but deliwered in other DB, we have to load SI structure more widelly
         ' for this pruposes is necesary create pseudo list of documents-changes as in DB dialog
         ' check db and document for delete
-        Dim shortScrDbName As String
+        Dim defaultSrcDbName As String
 
-        shortScrDbName = "xse219_" & Base.Settings.DBName
+        defaultSrcDbName = "xse219_" & Base.Settings.DBName
         ' A source other than the default "xse219_" database (compared ignoring case) means the
         ' installed DB is changed in place. Installed documents must then be loaded and queued
         ' again from their installed file. The default name means a reinstall.
-        If srcDbName.ToLower <> shortScrDbName.ToLower Then
+        If srcDbName.ToLower <> defaultSrcDbName.ToLower Then
             needReload = True '- we use IDB and change only addedd and removed items
         Else
             needReload = False ' for reinstall
@@ -275,21 +275,20 @@ Res4Exit:
         ' first perform only Add and delete
         DB.Executive.MSSQL.Init()
         Dim FileList As New Collection
-        Dim flciLst As New Collection
         Dim flciItem As SMAP6.Utilities.SMARTINSTALLER.Multipar
         Dim docFileName As String
         Dim shortFileName As String
-        Dim lstDocFileName As String
+        Dim ddbFolderName As String
         Dim allDeleted As Boolean = True
         ' Every DDB repeats both registration and removal over the same collections.
         For ItemNumber = 0 To srcDDBList.Count - 1
             If oDB.AddDocuments.Count > 0 Then
                 ' Update files
                 FileList = New Collection
-                lstDocFileName = Base.FileServer.GetParentFolderName(srcDDBList(ItemNumber))
+                ddbFolderName = Base.FileServer.GetParentFolderName(srcDDBList(ItemNumber))
                 ' A missing DDB folder ends the whole run with False, before the removals for this
                 ' DDB and all later ones.
-                If Not Base.FileServer.DirectoryExists(lstDocFileName) Then
+                If Not Base.FileServer.DirectoryExists(ddbFolderName) Then
 
                     Return False
 
@@ -302,7 +301,7 @@ Res4Exit:
                     If shortFileName <> flciItem.Name Then
                         docFileName = flciItem.Name
                     Else
-                        docFileName = Base.FileServer.BuildPath(lstDocFileName, flciItem.Name)
+                        docFileName = Base.FileServer.BuildPath(ddbFolderName, flciItem.Name)
                     End If
                     ' Files that do not exist are skipped without notice.
                     If Base.FileServer.FileExists(docFileName) Then
@@ -390,8 +389,8 @@ Res4Exit:
 
                         DestCmd.CommandText = "SELECT COUNT(*) FROM sys.databases WHERE name= @name"
                         DestCmd.Parameters.AddWithValue("@name", neededName)
-                        Dim existDs As Object = DestCmd.ExecuteScalar()
-                        If (existDs IsNot Nothing) AndAlso CInt(existDs) > 0 Then
+                        Dim existCount As Object = DestCmd.ExecuteScalar()
+                        If (existCount IsNot Nothing) AndAlso CInt(existCount) > 0 Then
                             'DB exists in server. Need to test if DB file is same
                             DestCmd.CommandText = String.Format("select physical_name from [{0}].sys.database_files where UPPER(type_desc) = 'ROWS'", neededName.Replace("]", "]]"))
                             Dim physicalNameObj As Object = Nothing
@@ -433,12 +432,12 @@ Res4Exit:
                                       neededName)
                     ' Opening this connection with AttachDbFilename and Initial Catalog attaches
                     ' the DDB under its normalized name. The connection is disposed right after.
-                    Dim ObjARConn As New SqlClient.SqlConnection(ConnString)
+                    Dim AttachConn As New SqlClient.SqlConnection(ConnString)
 
                     Try
-                        DB.Executive.LocalDbSupport.TryConnWithSqlLocalDB(ObjARConn, False)
+                        DB.Executive.LocalDbSupport.TryConnWithSqlLocalDB(AttachConn, False)
                     Finally
-                        If (ObjARConn IsNot Nothing) Then ObjARConn.Dispose()
+                        If (AttachConn IsNot Nothing) Then AttachConn.Dispose()
                     End Try
                 End If
             Next
